@@ -1,0 +1,13 @@
+CREATE DATABASE IF NOT EXISTS tpsms;
+CREATE TABLE IF NOT EXISTS tpsms.sms (
+  RecipientId INT AUTO_INCREMENT PRIMARY KEY,
+  Recipient VARCHAR(20) NOT NULL,
+  Pdate DATETIME NOT NULL,
+  IsSend TINYINT NOT NULL DEFAULT 0
+);
+CREATE TABLE IF NOT EXISTS tpsms.cmzcountrycode (
+  code VARCHAR(6) PRIMARY KEY,
+  country VARCHAR(50) NOT NULL
+);
+CREATE USER IF NOT EXISTS 'tpsms'@'localhost' IDENTIFIED BY 'tpsms';
+GRANT SELECT ON tpsms.* TO 'tpsms'@'localhost';
