@@ -25,8 +25,9 @@ Public Class LocalReport
     End Sub
 
     Public Sub SetParameters(ByVal parameters As IEnumerable(Of ReportParameter))
+        Dim lstDeclared = Declared("ReportParameter").Select(Function(x) x.@Name).ToList()
         For Each objParameter In parameters
-            If Not Declared("ReportParameter").Any(Function(x) x.@Name = objParameter.Name) Then
+            If Not lstDeclared.Contains(objParameter.Name) Then
                 Throw New ArgumentException("The report definition declares no parameter " & objParameter.Name)
             End If
             mParameters.Add(objParameter)
@@ -47,11 +48,12 @@ Public Class LocalReport
                 Dim objSource = DataSources.FirstOrDefault(Function(x) x.Name = objDataSet.@Name)
                 If objSource Is Nothing Then Throw New InvalidOperationException("No data source for data set " & objDataSet.@Name)
                 Dim lstFields = Declared("Field", objDataSet).ToList()
+                Dim lstColumns = lstFields.Select(Function(x) Declared("DataField", x).First().Value).ToList()
                 Dim objTable As New PdfPTable(lstFields.Count)
                 objTable.SpacingBefore = 10
                 lstFields.ForEach(Sub(x) objTable.AddCell(x.@Name))
                 For Each objRow As DataRow In CType(objSource.Value, DataTable).Rows
-                    lstFields.ForEach(Sub(x) objTable.AddCell(objRow(Declared("DataField", x).First().Value).ToString()))
+                    lstColumns.ForEach(Sub(x) objTable.AddCell(objRow(x).ToString()))
                 Next
                 objPdf.Add(objTable)
             Next
