@@ -85,7 +85,7 @@ Public Class form_Report_frmSummRpt
         Try
 
             Dim strCountryCode As String
-            Dim strCountYName As String
+            Dim strCountryName As String
             Dim strPHeader As String
             Dim strFilt As String
             Dim objdtr As DataRow
@@ -94,10 +94,10 @@ Public Class form_Report_frmSummRpt
             Dim intI As Integer
             For intI = 0 To mdtSMS.Rows.Count - 1
                 strCountryCode = getCountryCode(CStr(mdtSMS.Rows(intI)("Recipient")))
-                strCountYName = getCountry(strCountryCode)
+                strCountryName = getCountry(strCountryCode)
                 ' The name is upper-cased first, so the home country matches whatever case the
                 ' country table stores.
-                If strCountYName.ToUpper = strMALAYSIA Then
+                If strCountryName.ToUpper = strMALAYSIA Then
 
 
                     strPHeader = getPhoneHeaderMALAYSIA(CStr(mdtSMS.Rows(intI)("Recipient")))
@@ -119,12 +119,12 @@ Public Class form_Report_frmSummRpt
                     End If
                 Else
                     ' An empty name means getCountryCode found no known prefix.
-                    If strCountYName.ToUpper <> "" Then
+                    If strCountryName.ToUpper <> "" Then
 
                         strPHeader = getPhoneHeader(CStr(mdtSMS.Rows(intI)("Recipient")))
                         ' For known foreign countries, PHeader holds the country name rather than
                         ' a number prefix.
-                        strFilt = "Category='" & strOtherCountries & "' and PHeader='" & strCountYName & "' "
+                        strFilt = "Category='" & strOtherCountries & "' and PHeader='" & strCountryName & "' "
                         drResult = mdsResult.Tables(0).Select(strFilt)
 
                         If drResult.Length > 0 Then
@@ -136,7 +136,7 @@ Public Class form_Report_frmSummRpt
                             objdtr.BeginEdit()
                             objdtr("Category") = strOtherCountries
                             objdtr("Count") = 1
-                            objdtr("PHeader") = strCountYName
+                            objdtr("PHeader") = strCountryName
                             objdtr.EndEdit()
                             mdsResult.Tables(0).Rows.Add(objdtr)
                         End If
