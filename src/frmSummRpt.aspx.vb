@@ -173,13 +173,7 @@ Public Class form_Report_frmSummRpt
     ''' </summary>
     Private Function getPhoneHeader(ByVal vstrPhoneNo As String) As String
         Try
-            Dim strPHeader As String
-
-
-            strPHeader = vstrPhoneNo.ToString.Substring(0, 4)
-
-
-            Return strPHeader
+            Return vstrPhoneNo.Substring(0, 4)
         Catch ex As Exception
             Throw ex
         End Try
@@ -191,10 +185,7 @@ Public Class form_Report_frmSummRpt
     ''' </summary>
     Private Function getPhoneHeaderMALAYSIA(ByVal vstrPhoneNo As String) As String
         Try
-            Dim strPHeader As String
-
-            strPHeader = vstrPhoneNo.ToString.Substring(2, 3)
-            Return strPHeader
+            Return vstrPhoneNo.Substring(2, 3)
         Catch ex As Exception
             Throw ex
         End Try
@@ -212,7 +203,7 @@ Public Class form_Report_frmSummRpt
             ' Substring throw.
             For inti As Integer = 2 To 6
                 Dim strTempCountryCode As String
-                strTempCountryCode = vstrPhoneNo.ToString.Substring(0, inti)
+                strTempCountryCode = vstrPhoneNo.Substring(0, inti)
                 strFilt = "code='" & strTempCountryCode & "'"
                 drResult = mdtCountry.Select(strFilt)
                 If drResult.Length > 0 Then
